@@ -797,6 +797,15 @@ Public Module CtcComms
     End Function
 
     ''' <summary>
+    ''' True when a security row of ContactID for HasPerm matches the session's recipients.
+    ''' </summary>
+    Public Function HaveContactPermission(ByVal ContactID As Integer, ByVal HasPerm As Permission) As Boolean
+        Dim sqlCmd As String = "SELECT ContactID FROM tblCtcContactSecurity WHERE ContactID=@ContactID AND Permission=@Permission AND " & _
+                                    HttpContext.Current.Session("RecipientString")
+        Return NZInt(ExecSQLScalar(sqlCmd, 240, True, "", {New SqlClient.SqlParameter("@ContactID", ContactID), New SqlClient.SqlParameter("@Permission", CInt(HasPerm))}), 0) > 0
+    End Function
+
+    ''' <summary>
     ''' Any role of the same person counts, not only RoleID itself.
     ''' </summary>
     Public Function IsParticipant(ByVal ContactID As Integer, ByVal RoleID As Integer) As Boolean
@@ -915,7 +924,7 @@ Public Module CtcComms
         Dim sLockMsg As String, TempCID As Integer, LockID As Integer
         _CheckoutCR = 0
 
-        If Not CheckPermission(ContactID, Permission.EditRecord) Then
+        If Not CheckPermission(ContactID, Permission.Edit) Then
             ErrMsg &= "You do not have the correct permissions to edit the record"
         Else
             sLockMsg = ""
@@ -1010,7 +1019,7 @@ Public Module CtcComms
     Private Function _CheckinCR2(ByVal TempCID As Integer, ByVal OContactID As Integer, ByVal ModifiedDate As Date, Optional ByRef ErrMsg As String = "") As Integer
         ' ContactID starts as the three-way result of CheckTempPermissionCID. Above 0 updates that
         ' existing record, 0 inserts a new one, and below 0 means the caller has no right to save.
-        Dim ContactID As Integer = CheckTempPermissionCID(TempCID, Permission.EditRecord), _
+        Dim ContactID As Integer = CheckTempPermissionCID(TempCID, Permission.Edit), _
                 IsDirectUpdateForDoneEmail As Boolean = False, RecCnt As Integer, sqlCmd As String
         'Update the CR if a direct update is not needed (not an update for a Doneyet event that is an email or sms)
         If ContactID > 0 Then
@@ -1173,7 +1182,7 @@ Public Module CtcComms
         'CopyMode determines if record being copied is filtered i.e. if mode = 1, then reset the targeted date and other things like remarks or infoid etc.
         Dim NewTempCID As Integer, sqlCmd As String, dt As Data.DataTable, dr As Data.DataRow
 
-        If CheckTempPermission(TempCID, Permission.EditRecord) Then
+        If CheckTempPermission(TempCID, Permission.Edit) Then
             ' NewFromTemplate clears TargetDate, EndDate and InfoID and stamps CreatedDate with
             ' the current time; All copies them unchanged.
             sqlCmd = "INSERT INTO tblCtcTempContact (ContactPerson, RoleTag, FilterCond, FilterRoleTag, " &
@@ -1251,7 +1260,7 @@ Public Module CtcComms
 
 #Region "Temp CR and TempInfo Table updates (Temptables, Temp CtcInfo/Sec tables as the bases)"
     Public Function TempGetCR(ByVal TempCID As Integer, ByRef dt As Data.DataTable, Optional ByRef ErrMsg As String = "") As Integer
-        If CheckTempPermission(TempCID, Permission.ViewRecord) = False Then
+        If CheckTempPermission(TempCID, Permission.View) = False Then
             ErrMsg &= "You do not have the correct permissions to edit this record (" & TempCID & ")"
             Exit Function
         End If
@@ -1264,7 +1273,7 @@ Public Module CtcComms
     ''' view right is checked.
     ''' </summary>
     Public Function TempGetCRsForParentCR(ByVal TempCID As Integer, ByRef dt As Data.DataTable, Optional ByVal OStatus As String = Nothing, Optional ByVal OExcludeStatus As String = Nothing, Optional ByRef ErrMsg As String = "") As Integer
-        If CheckTempPermission(TempCID, Permission.ViewRecord) = False Then
+        If CheckTempPermission(TempCID, Permission.View) = False Then
             ErrMsg &= "You do not have the correct permissions to edit this record (" & TempCID & ")"
             Exit Function
         End If
@@ -1295,7 +1304,7 @@ Public Module CtcComms
     End Function
 
     Public Function TempGetCRCtcInfo(ByVal TempCID As Integer, ByRef dt As Data.DataTable, Optional ByRef ErrMsg As String = "") As Integer
-        If CheckTempPermission(TempCID, Permission.ViewRecord) = False Then
+        If CheckTempPermission(TempCID, Permission.View) = False Then
             ErrMsg &= "You do not have the correct permissions to view this record (" & TempCID & ")"
             Exit Function
         End If
@@ -1335,7 +1344,7 @@ Public Module CtcComms
                      ByVal TargetDate As Date, ByVal EndDate As Date, ByVal ActualStartDate As Date, ByVal ActualEndDate As Date, ByVal Category As String, Optional ByRef ErrMsg As String = "", Optional ByVal IgnoreIntVal As Integer = -1, Optional ByVal IgnoreDateVal As Date = IgnoreDate) As Boolean
         Dim s As String, sqlCmd As String
 
-        If CheckTempPermission(TempCID, Permission.EditRecord) = False Then
+        If CheckTempPermission(TempCID, Permission.Edit) = False Then
             ErrMsg &= "You do not have the correct permissions to edit this record (" & TempCID & ")"
             Exit Function
         End If
@@ -1383,7 +1392,7 @@ Public Module CtcComms
     Public Function TempCancelCR(ByVal TempCID As Integer, Optional ByVal MaxDepth As Integer = 5, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlcmd As String, dt As Data.DataTable, dr As Data.DataRow, ChildID As Integer
 
-        If CheckTempPermission(TempCID, Permission.EditRecord) = False Then
+        If CheckTempPermission(TempCID, Permission.Edit) = False Then
             ErrMsg &= "You do not have the correct permissions to delete this record (" & TempCID & ")"
             Exit Function
         End If
@@ -1411,7 +1420,7 @@ Public Module CtcComms
     Public Function TempDelCR(ByVal TempCID As Integer, Optional ByVal MaxDepth As Integer = 5, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlcmd As String, dt As Data.DataTable, dr As Data.DataRow, ChildID As Integer
 
-        If CheckTempPermission(TempCID, Permission.EditRecord) = False Then
+        If CheckTempPermission(TempCID, Permission.Edit) = False Then
             ErrMsg &= "You do not have the correct permissions to delete this record (" & TempCID & ")"
             Exit Function
         End If
@@ -1444,7 +1453,7 @@ Public Module CtcComms
             Exit Function
         End If
 
-        If CheckTempPermission(TempCID, Permission.EditRecord) = False Then
+        If CheckTempPermission(TempCID, Permission.Edit) = False Then
             ErrMsg &= "You do not have the correct permissions to edit this record"
             Exit Function
         End If
@@ -1469,7 +1478,7 @@ Public Module CtcComms
     Public Function TempUpdCtcInfoCR(ByVal TempCtcInfoID As Integer, ByVal RoleID As Integer, ByVal ContactDate As Date, ByVal ContactedVia As String, ByVal Remarks As String, ByVal Status As String, Optional ByRef ErrMsg As String = "") As Boolean
         Dim s As String, sqlCmd As String
 
-        If CheckTempCtcInfoPermission(TempCtcInfoID, Permission.EditRecord) = False Then
+        If CheckTempCtcInfoPermission(TempCtcInfoID, Permission.Edit) = False Then
             ErrMsg &= "You do not have the correct permissions to edit this record"
             Exit Function
         End If
@@ -1490,7 +1499,7 @@ Public Module CtcComms
     Public Function TempDelCtcInfoCR(ByVal TempCtcInfoID As Integer, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlCmd As String
 
-        If CheckTempCtcInfoPermission(TempCtcInfoID, Permission.EditRecord) = False Then
+        If CheckTempCtcInfoPermission(TempCtcInfoID, Permission.Edit) = False Then
             ErrMsg &= "You do not have the correct permissions to delete this record"
             Exit Function
         End If
@@ -1520,7 +1529,7 @@ Public Module CtcComms
     ''' </summary>
     Public Function TempSecurityUpdate(ByVal TempCID As Integer, ByVal Permission As Permission, ByVal Target As String, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlCmd As String
-        If CheckTempPermission(TempCID, Permission.Change) <> False Then
+        If CheckTempPermission(TempCID, Permission.Security) <> False Then
             sqlCmd = "UPDATE tblCtcTempContactSecurity SET Target=" & SQLQuotes(Target, DBType.DBStringN) & " WHERE TempCID=" & TempCID & " AND Permission=" & Permission
             If ExecSQLNonQuery(sqlCmd) > 0 Then
                 TempSecurityUpdate = True
@@ -1534,7 +1543,7 @@ Public Module CtcComms
 
     Friend Function TempSecurityInsert(ByVal TempCID As Integer, ByVal Permission As Permission, ByVal Target As String, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlCmd As String
-        If CheckTempPermission(TempCID, Permission.Change) <> False Then
+        If CheckTempPermission(TempCID, Permission.Security) <> False Then
             sqlCmd = "INSERT INTO tblCtcTempContactSecurity (TempCID, Permission, Target) VALUES (" & TempCID & ", " & Permission & ", " & SQLQuotes(Target, DBType.DBStringN) & ")"
             If ExecSQLNonQuery(sqlCmd) > 0 Then TempSecurityInsert = True
         Else
@@ -1549,7 +1558,7 @@ Public Module CtcComms
     ''' </summary>
     Friend Function TempCloneSecurity(ByVal FromTempCID As Integer, ByVal ToTempCID As Integer, ByVal Permission As Permission, Optional ByVal CloneAll As Boolean = False, Optional ByVal ErrMsg As String = "") As Boolean
         Dim sqlCmd As String
-        If CheckTempPermission(FromTempCID, Permission.Change) <> False And CheckTempPermission(ToTempCID, Permission.Change) <> False Then
+        If CheckTempPermission(FromTempCID, Permission.Security) <> False And CheckTempPermission(ToTempCID, Permission.Security) <> False Then
             sqlCmd = "UPDATE tctcs SET tctcs.Target = " & GenCreatorParserSQL("tctcsF.Target") & " FROM tblCtcTempContactSecurity tctcs " &
                 "INNER JOIN tblCtcTempContactSecurity tctcsF ON tctcs.Permission = tctcsF.Permission " &
                 "WHERE tctcsF.TempCID = " & FromTempCID & " AND tctcs.TempCID = " & ToTempCID &
@@ -1593,7 +1602,7 @@ Public Module CtcComms
     Public Function GetCRStatus(ByVal CID As Integer, Optional ByRef ErrMsg As String = "") As String
         'Only used if record is checked out and record object is not 'handy'. E.g. use GetCRStatus(record.contactid)
         Dim sqlCmd As String = ""
-        If CheckPermission(CID, Permission.ViewRecord) = False Then
+        If CheckPermission(CID, Permission.View) = False Then
             ErrMsg &= "You do not have the correct permissions to view this record (" & CID & ")"
             Return ""
         End If
@@ -1602,7 +1611,7 @@ Public Module CtcComms
     End Function
 
     Public Function GetCR(ByVal CID As Integer, ByRef dt As Data.DataTable, Optional ByRef ErrMsg As String = "") As Integer
-        If CheckPermission(CID, Permission.ViewRecord) = False Then
+        If CheckPermission(CID, Permission.View) = False Then
             ErrMsg &= "You do not have the correct permissions to view this record (" & CID & ")"
             Exit Function
         End If
@@ -1612,7 +1621,7 @@ Public Module CtcComms
     End Function
 
     Public Function GetCRsForParentCR(ByVal CID As Integer, ByRef dt As Data.DataTable, Optional ByRef ErrMsg As String = "") As Integer
-        If CheckPermission(CID, Permission.ViewRecord) = False Then
+        If CheckPermission(CID, Permission.View) = False Then
             ErrMsg &= "You do not have the correct permissions to view this record (" & CID & ")"
             Exit Function
         End If
@@ -1622,7 +1631,7 @@ Public Module CtcComms
     End Function
 
     Public Function GetCRCtcInfo(ByVal CID As Integer, ByRef dt As Data.DataTable, Optional ByRef ErrMsg As String = "") As Integer
-        If CheckPermission(CID, Permission.ViewRecord) = False Then
+        If CheckPermission(CID, Permission.View) = False Then
             ErrMsg &= "You do not have the correct permissions to view this record (" & CID & ")"
             Exit Function
         End If

@@ -2,13 +2,13 @@ Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Web
 Imports ClosedXML.Excel
-Module modSupport
-    Friend DTFI As Globalization.DateTimeFormatInfo = GetDTFI()
+Public Module modSupport
+    Friend DTFI As System.Globalization.DateTimeFormatInfo = GetDTFI()
     Friend DateFormat As String = "d MM yyyy"
     Private DebugLevel As Integer = 0
     Friend TriDes As New cTripleDES("CHANGE_ME_PASSPHRASE", "CHANGE_ME_SALT")
 
-    Enum Permission
+    Public Enum Permission
         Security = 1
         Edit = 2
         ViewDetail = 3
@@ -74,8 +74,8 @@ L1:
         GoTo L0
     End Function
 
-    Friend Function GetDTFI() As Globalization.DateTimeFormatInfo
-        Dim tmp As New Globalization.DateTimeFormatInfo
+    Friend Function GetDTFI() As System.Globalization.DateTimeFormatInfo
+        Dim tmp As New System.Globalization.DateTimeFormatInfo
         tmp.DateSeparator = " "
         tmp.ShortDatePattern = "d MMM yyyy"
         Return tmp
@@ -157,7 +157,7 @@ L1:
     ' Data String containing value to be formatted
     ' DataType Required data type according to enum
     ' returns value formatted for SQL
-    Friend Function SQLQuotes2(Data As Object, Optional ByVal DataType As DBType = DBType.DBStringN) As String
+    Friend Function SQLQuotes(Data As Object, Optional ByVal DataType As DBType = DBType.DBStringN) As String
         Dim tmp As String = ""
         Select Case DataType
             Case DBType.DBString
@@ -189,7 +189,7 @@ L1:
                     tmp = "NULL"
                 End If
         End Select
-        SQLQuotes2 = tmp
+        SQLQuotes = tmp
     End Function
 
     Friend Function ReplaceWordSpecialChar(strText As String) As String
@@ -200,7 +200,7 @@ L1:
 
     Public Function GetFieldValueList(_ConnStr As String, Key As String) As String
         'abtract from tblCtcLookup
-        Dim strSQL As String = "SELECT Description FROM tblCtcLookup WHERE LookupKey = " & SQLQuotes2(Key) & " AND LookupCat = " & SQLQuotes2("FieldDataValueList")
+        Dim strSQL As String = "SELECT Description FROM tblCtcLookup WHERE LookupKey = " & SQLQuotes(Key) & " AND LookupCat = " & SQLQuotes("FieldDataValueList")
         Dim ret As String = ExecSQLScalar(strSQL, 240, False, "")
         Return ret
     End Function
@@ -218,6 +218,35 @@ L1:
         Exit Sub
 L0:
         ModuleLog("Error: " & Err.Number & ", Description: " & Err.Description, modLogging.SeverityLvl.ErrorNotify)
+    End Sub
+
+    ''' <summary>
+    ''' Sends the table as an HTML table that Excel opens, as an attachment named FileName, and
+    ''' ends the request without aborting the thread.
+    ''' </summary>
+    Friend Sub SendHTML(dt As DataTable, FileName As String)
+        Dim sb As New System.Text.StringBuilder("<table border=""1""><tr>")
+        For Each col As DataColumn In dt.Columns
+            sb.Append("<th>" & HttpUtility.HtmlEncode(col.ColumnName) & "</th>")
+        Next
+        sb.Append("</tr>")
+        For Each dr As DataRow In dt.Rows
+            sb.Append("<tr>")
+            For Each col As DataColumn In dt.Columns
+                sb.Append("<td>" & HttpUtility.HtmlEncode(NZStr(dr(col), "")) & "</td>")
+            Next
+            sb.Append("</tr>")
+        Next
+        sb.Append("</table>")
+        With HttpContext.Current.Response
+            .Clear()
+            .ContentType = "application/vnd.ms-excel"
+            .AddHeader("Content-Disposition", "attachment; filename=" & FileName)
+            .Write(sb.ToString)
+            .Flush()
+            .SuppressContent = True
+        End With
+        HttpContext.Current.ApplicationInstance.CompleteRequest()
     End Sub
 
     Friend Sub ModuleLog(strData As String, Optional NotifySeverityLevel As modLogging.SeverityLvl = modLogging.SeverityLvl.ErrorNotify, Optional ForceLogToTxtFile As Boolean = False, Optional ForceDoNotLogToDB As Boolean = False)

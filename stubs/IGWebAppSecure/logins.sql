@@ -1,0 +1,7 @@
+-- Logins table of the sign-in stand-in (stubs/IGWebAppSecure).
+CREATE TABLE tblLogins (
+    LoginID INT IDENTITY(1,1) PRIMARY KEY,
+    UserName NVARCHAR(100) NOT NULL,
+    DisplayName NVARCHAR(150) NULL
+)
+GO
