@@ -60,3 +60,16 @@ stop_all() {
   grep -qx pg "$RUN/started" 2>/dev/null && pg_ctlcluster 15 main stop
   rm -f "$RUN"/*.pid "$RUN/started"
 }
+
+WEB_PORT=${WEB_PORT:-8080}
+start_web() {
+  mkdir -p "$RUN/tmp"
+  sed -e "s/WEB_PORT/$WEB_PORT/" -e "s/FCGI_PORT/$((WEB_PORT + 1))/" "$ROOT/nginx.conf" > "$RUN/nginx.conf"
+  nohup fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$((WEB_PORT + 1)) > "$RUN/web.log" 2>&1 &
+  echo $! > "$RUN/web.pid"
+  nginx -p "$RUN/" -c "$RUN/nginx.conf" || return 1
+  for _ in $(seq 100); do
+    curl -s -o /dev/null -m 60 "http://127.0.0.1:$WEB_PORT/MilestoneQuery.aspx" && return 0; sleep 0.5
+  done
+  cat "$RUN/web.log"; return 1
+}

@@ -5,7 +5,7 @@ set -u
 . "$(dirname "$0")/services.sh"
 cd "$ROOT"
 trap stop_all EXIT
-need && start_pg && build && make_db achievements_test fresh && start_tds achievements_test || exit 1
+need web && start_pg && build && make_db achievements_test fresh && start_tds achievements_test && start_web || exit 1
 out=$(mktemp)
 dotnet test tests/Achievements.Tests/Achievements.Tests.vbproj -nologo 2>&1 | grep -v 'warning BC' | tee "$out"
 rc=${PIPESTATUS[0]}

@@ -5,3 +5,6 @@ CREATE TABLE tblLogins (
     DisplayName NVARCHAR(150) NULL
 )
 GO
+-- The user whom src/Web.config's SignInUser setting names.
+INSERT INTO tblLogins (UserName, DisplayName) VALUES (N'admin', N'Administrator')
+GO

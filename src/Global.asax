@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="Achievements.Global_asax" %>
