@@ -98,8 +98,10 @@ Public Class MilestoneQuery
         End If
         Return strDetails
     End Function
-    Private Sub btnGenerate_Click(sender As Object, e As EventArgs) Handles btnGenerate.Click
-        Dim dt As New DataTable
+    ''' <summary>
+    ''' The statement that Generate lists and Export sends, for the milestones chosen in the lists.
+    ''' </summary>
+    Private Function GetResultsSQL() As String
         ' Each of x, y, z and w lists the roles that have one chosen milestone subject in category
         ' 'Achievement'. FULL OUTER JOIN keeps a role that has any of them, and COALESCE takes the
         ' first non-null RoleID. The join to vwCtcPRoles with an empty Organisation keeps
@@ -121,6 +123,11 @@ Public Class MilestoneQuery
             "tblCtcContactInfo b ON a.ContactID = b.ContactID WHERE a.Subject = " & SQLQuotes(iddlMs4.SelectedItem.Text, DBType.DBString) & _
             " AND Category = 'Achievement')w ON x.RoleID = w.RoleID ) " & _
             "Res INNER JOIN vwCtcPRoles pr ON Res.RoleID = pr.RoleID WHERE LEN(ISNULL(pr.Organisation,''))=0 ORDER BY t1 DESC,t2 DESC,t3 DESC,t4 DESC"
+        Return strSQL
+    End Function
+    Private Sub btnGenerate_Click(sender As Object, e As EventArgs) Handles btnGenerate.Click
+        Dim dt As New DataTable
+        Dim strSQL As String = GetResultsSQL()
         ' This literal must match the placeholder text passed to Populate in PMilestones. If it
         ' differs, an unchosen list puts the placeholder text in the column header instead of
         ' "Milestone n".
@@ -219,7 +226,10 @@ Public Class MilestoneQuery
     End Function
 
     Protected Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
-
+        ' Where rows match, ExportToExcel sends them as the response; otherwise it gives its error.
+        Dim strError As String = ""
+        ExportToExcel(GetResultsSQL(), strError)
+        lblInfo.Text = strError
     End Sub
 
 
