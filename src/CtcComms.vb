@@ -1250,7 +1250,7 @@ Public Module CtcComms
 
         'Setup an email reminder
         TempUpdCR(NewTempCID, ForTempCID, Medium, "Reminder", ReminderMessage, Nothing, Nothing, Nothing, Nothing, -1, RemindWho, -1, -1, -1, EventPendingKey, Nothing, Nothing, Nothing,
-                  IIf(LCase(Medium) = "email", emailAddr & "|ZenmeRia Reminder", Nothing), Nothing, RemindOn, IgnoreDate, IgnoreDate, IgnoreDate, ErrMsg)
+                  IIf(LCase(Medium) = "email", emailAddr & "|ZenmeRia Reminder", Nothing), Nothing, RemindOn, IgnoreDate, IgnoreDate, IgnoreDate, Nothing, ErrMsg)
         ' Nothing is saved until the parent is checked in. When RemindOn sets TargetDate, check-in
         ' does not derive a start from the parent, because that step only fills a NULL TargetDate.
         Return NewTempCID   'Return the TempCID - needed when you save the record.

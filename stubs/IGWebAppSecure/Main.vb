@@ -4,12 +4,12 @@ Imports System.Data.SqlClient
 Imports System.Web
 
 Public Module Main
-    Private ReadOnly Property ConnStr As String
-        Get
-            Dim cs As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings("CydeVio")
-            Return IIf(cs Is Nothing, "", cs.ConnectionString)
-        End Get
-    End Property
+    Private ReadOnly ConnStr As String = ReadConnStr()
+
+    Private Function ReadConnStr() As String
+        Dim cs As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings("CydeVio")
+        Return If(cs Is Nothing, "", cs.ConnectionString)
+    End Function
 
     Private Function Scalar(SQL As String, ParamArray Params() As SqlParameter) As Object
         Using cn As New SqlConnection(ConnStr), cmd As New SqlCommand(SQL, cn)

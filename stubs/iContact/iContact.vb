@@ -3,12 +3,12 @@
 Imports System.Data.SqlClient
 
 Public Module iContact
-    Private ReadOnly Property ConnStr As String
-        Get
-            Dim cs As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings("CydeVio")
-            Return IIf(cs Is Nothing, "", cs.ConnectionString)
-        End Get
-    End Property
+    Private ReadOnly ConnStr As String = ReadConnStr()
+
+    Private Function ReadConnStr() As String
+        Dim cs As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings("CydeVio")
+        Return If(cs Is Nothing, "", cs.ConnectionString)
+    End Function
 
     Private Function Scalar(ConnectionString As String, SQL As String, ParamArray Params() As SqlParameter) As Object
         Using cn As New SqlConnection(ConnectionString), cmd As New SqlCommand(SQL, cn)

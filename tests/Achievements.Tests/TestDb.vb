@@ -6,6 +6,8 @@ Imports System.Text.RegularExpressions
 
 ''' <summary>Writes test rows with parameters (@p0, @p1, ...) and returns the first value read.</summary>
 Public Module TestDb
+    Public ReadOnly WebUrl As String = System.Configuration.ConfigurationManager.AppSettings("WebUrl")
+
     Public Function Exec(sql As String, ParamArray values() As Object) As Object
         Using cn As New SqlConnection(Achievements.ConnStr), cmd As New SqlCommand(sql, cn)
             For i As Integer = 0 To values.Length - 1
@@ -42,14 +44,8 @@ Public Class WebSession
     Public Html As String
     Public Response As HttpResponseMessage
 
-    Public Shared ReadOnly Property BaseUrl As String
-        Get
-            Return System.Configuration.ConfigurationManager.AppSettings("WebUrl")
-        End Get
-    End Property
-
     Public Sub [Get](page As String)
-        Response = _http.GetAsync(BaseUrl & page).Result
+        Response = _http.GetAsync(WebUrl & page).Result
         Html = Response.Content.ReadAsStringAsync().Result
     End Sub
 
@@ -62,7 +58,7 @@ Public Class WebSession
         For i As Integer = 0 To fields.Length - 1 Step 2
             form.Add(New KeyValuePair(Of String, String)(fields(i), fields(i + 1)))
         Next
-        Response = _http.PostAsync(BaseUrl & page, New FormUrlEncodedContent(form)).Result
+        Response = _http.PostAsync(WebUrl & page, New FormUrlEncodedContent(form)).Result
         Html = Response.Content.ReadAsStringAsync().Result
     End Sub
 
