@@ -47,15 +47,15 @@ Public Module Main
     End Function
 
     Public Function GetCurrentLoginID() As Integer
-        Return IIf(SessionValue("LoginID") Is Nothing, 0, SessionValue("LoginID"))
+        Return If(SessionValue("LoginID"), 0)
     End Function
 
     Public Function GetCurrentUserName() As String
-        Return IIf(SessionValue("UserName") Is Nothing, "", SessionValue("UserName"))
+        Return If(SessionValue("UserName"), "")
     End Function
 
     Public Function GetCurrentDispName() As String
-        Return IIf(SessionValue("DisplayName") Is Nothing, "", SessionValue("DisplayName"))
+        Return If(SessionValue("DisplayName"), "")
     End Function
 
     Public Function GetDisplayName(LoginID As Integer) As String

@@ -142,7 +142,7 @@ Public Class CtcListTests
     Public Sub FullDayTimesAreReadOrInserted()
         ' The started application's InitApp inserted the missing rows.
         Call New WebSession().Get("MilestoneQuery.aspx")
-        Dim times = Function() Rows(TestDbTable("SELECT Description FROM tblCtcLookup WHERE LookupCat = N'CalendarConfig' ORDER BY LookupKey DESC"), "Description")
+        Dim times = Function() Rows(TestDb.Table("SELECT Description FROM tblCtcLookup WHERE LookupCat = N'CalendarConfig' ORDER BY LookupKey DESC"), "Description")
         Assert.Equal({CObj("00:00"), "23:59"}, times())
         TestDb.Exec("UPDATE tblCtcLookup SET Description = N'07:30' WHERE LookupCat = N'CalendarConfig' AND LookupKey = N'FullDayStartTime'")
         Assert.Equal(New TimeSpan(7, 30, 0), GetFullDayStartTime().TimeOfDay)
@@ -151,12 +151,6 @@ Public Class CtcListTests
         GetFullDayStartTime()
         Assert.Equal({CObj("00:00"), "23:59"}, times())
     End Sub
-
-    Private Shared Function TestDbTable(sql As String) As DataTable
-        Dim dt As DataTable = Nothing
-        ExecSQLDR(sql, dt)
-        Return dt
-    End Function
 
     <Fact>
     Public Sub FieldValueListReadsTheLookup()

@@ -212,20 +212,11 @@ Public Class CtcRecordTests
         Assert.Equal(#4/1/2026 9:45:00 AM#, sms("TargetDate"))
         Assert.StartsWith("reminders@x.org|", CStr(email("FromAddress")))
         Assert.Equal("General", email("Category"))
-        Dim via As Func(Of Object, List(Of Object)) = Function(id) Rows(TestDbTable("SELECT ContactedVia FROM tblCtcContactInfo WHERE ContactID = @p0 ORDER BY ContactedVia", id), "ContactedVia")
+        Dim via As Func(Of Object, List(Of Object)) = Function(id) Rows(TestDb.Table("SELECT ContactedVia FROM tblCtcContactInfo WHERE ContactID = @p0 ORDER BY ContactedVia", id), "ContactedVia")
         Assert.Equal({CObj("alice@x.org"), CObj("bob@x.org")}, via(email("ContactID")))
         Assert.Equal({CObj("9" & alice.RoleID)}, via(sms("ContactID")))
         Assert.Equal(2, TestDb.Exec("SELECT RecCount FROM tblCtcContact WHERE ContactID = @p0", email("ContactID")))
     End Sub
-
-    Private Shared Function TestDbTable(sql As String, id As Object) As DataTable
-        Dim dt As New DataTable
-        Using da As New SqlClient.SqlDataAdapter(sql, ConnStr)
-            da.SelectCommand.Parameters.AddWithValue("@p0", id)
-            da.Fill(dt)
-        End Using
-        Return dt
-    End Function
 
     <Fact>
     Public Sub RightsComeFromSecurityRowsOrAttendance()

@@ -19,6 +19,18 @@ Public Module TestDb
         End Using
     End Function
 
+    ''' <summary>The rows that sql reads, with parameters as for Exec.</summary>
+    Public Function Table(sql As String, ParamArray values() As Object) As DataTable
+        Dim dt As New DataTable
+        Using da As New SqlDataAdapter(sql, Achievements.ConnStr)
+            For i As Integer = 0 To values.Length - 1
+                da.SelectCommand.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+            Next
+            da.Fill(dt)
+        End Using
+        Return dt
+    End Function
+
     Public Function Unique(prefix As String) As String
         Return prefix & " " & Guid.NewGuid.ToString("N").Substring(0, 6)
     End Function
