@@ -180,4 +180,9 @@ INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'Permission', N'2', N'Edit', 2);
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'Permission', N'3', N'View details', 3);
 INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES (N'Permission', N'4', N'View', 4);
+-- DefaultEvent: the template NewReminder copies by default; admin and each copy's creator (c{creator}) may change its security, edit and view it.
+INSERT INTO tblCtcTempContact (TemplateName) VALUES (N'DefaultEvent');
+INSERT INTO tblCtcTempContactSecurity (TempCID, Permission, Target) SELECT TempCID, 1, N'admin;c{creator}' FROM tblCtcTempContact WHERE TemplateName = N'DefaultEvent';
+INSERT INTO tblCtcTempContactSecurity (TempCID, Permission, Target) SELECT TempCID, 2, N'admin;c{creator}' FROM tblCtcTempContact WHERE TemplateName = N'DefaultEvent';
+INSERT INTO tblCtcTempContactSecurity (TempCID, Permission, Target) SELECT TempCID, 4, N'admin;c{creator}' FROM tblCtcTempContact WHERE TemplateName = N'DefaultEvent';
 GO

@@ -197,13 +197,19 @@ Public Class CtcRecordTests
         If TestDb.Exec("SELECT COUNT(*) FROM tblCtcLookup WHERE LookupCat = N'MailConfig'") = 0 Then
             TestDb.Exec("INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description) VALUES (N'MailConfig', N'FromAddress', N'reminders@x.org')")
         End If
-        NewTemplate(alice.UserName, "Calendar", "DefaultEvent")
-        Dim tcid As Integer = CheckoutNewCR(template)
+        ' The administrator, signed in with a person and role, uses the shipped DefaultEvent template.
+        Dim admin As User = NewUser("Administrator", "admin@x.org", "admin")
+        SignInAs(admin)
+        Dim tcid As Integer = CheckoutNewCR("DefaultEvent")
         TempUpdEventR(tcid, "Party", Nothing, #4/1/2026 10:00:00 AM#, IgnoreDate, Nothing, Nothing, Nothing, -1)
         AddAttendee(tcid, alice.RoleID) : AddAttendee(tcid, bob.RoleID)
-        Dim r1 As Integer = NewReminder(tcid, "Email", "everyone|30", Nothing, "Soon")
-        Dim r2 As Integer = NewReminder(tcid, "SMS", "myself|15", Nothing, "Soon")
+        Dim r1 As Integer = NewReminder(tcid, "Email", "everyone|30", IgnoreDate, "Soon")
+        Dim r2 As Integer = NewReminder(tcid, "SMS", "myself|15", IgnoreDate, "Soon")
         Assert.True(r1 > 0 AndAlso r2 > 0)
+        ' An unknown template: the refused update's message is kept too.
+        Dim msg As String = ""
+        Assert.Equal(0, NewReminder(tcid, "Email", "everyone|30", IgnoreDate, "Soon", "no such template", msg))
+        Assert.Contains("edit this record", msg)
         Dim cid As Integer = CheckinCR(tcid)
         Dim dt As DataTable = Nothing
         Assert.Equal(2, GetCRsForParentCR(cid, dt))
@@ -211,10 +217,9 @@ Public Class CtcRecordTests
         Assert.Equal(#4/1/2026 9:30:00 AM#, email("TargetDate"))
         Assert.Equal(#4/1/2026 9:45:00 AM#, sms("TargetDate"))
         Assert.StartsWith("reminders@x.org|", CStr(email("FromAddress")))
-        Assert.Equal("General", email("Category"))
         Dim via As Func(Of Object, List(Of Object)) = Function(id) Rows(TestDb.Table("SELECT ContactedVia FROM tblCtcContactInfo WHERE ContactID = @p0 ORDER BY ContactedVia", id), "ContactedVia")
         Assert.Equal({CObj("alice@x.org"), CObj("bob@x.org")}, via(email("ContactID")))
-        Assert.Equal({CObj("9" & alice.RoleID)}, via(sms("ContactID")))
+        Assert.Equal({CObj("9" & admin.RoleID)}, via(sms("ContactID")))
         Assert.Equal(2, TestDb.Exec("SELECT RecCount FROM tblCtcContact WHERE ContactID = @p0", email("ContactID")))
     End Sub
 

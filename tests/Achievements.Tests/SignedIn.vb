@@ -10,10 +10,11 @@ Public Module SignedIn
         Public LoginID As Integer, RoleID As Integer, UserName As String, DisplayName As String
     End Class
 
-    ''' <summary>A login with its person and first role.</summary>
-    Public Function NewUser(displayName As String, Optional email As String = Nothing) As User
-        Dim u As New User With {.UserName = "u" & Guid.NewGuid.ToString("N").Substring(0, 8), .DisplayName = displayName}
-        u.LoginID = TestDb.Exec("INSERT INTO tblLogins (UserName, DisplayName) VALUES (@p0, @p1); SELECT SCOPE_IDENTITY()", u.UserName, displayName)
+    ''' <summary>A login with its person and first role; the shipped login where userName names it.</summary>
+    Public Function NewUser(displayName As String, Optional email As String = Nothing, Optional userName As String = Nothing) As User
+        Dim u As New User With {.UserName = If(userName, "u" & Guid.NewGuid.ToString("N").Substring(0, 8)), .DisplayName = displayName}
+        u.LoginID = If(userName Is Nothing, TestDb.Exec("INSERT INTO tblLogins (UserName, DisplayName) VALUES (@p0, @p1); SELECT SCOPE_IDENTITY()", u.UserName, displayName),
+                       TestDb.Exec("SELECT LoginID FROM tblLogins WHERE UserName = @p0", userName))
         u.RoleID = NewRole(displayName, Nothing, Nothing, email, u.LoginID)
         TestDb.Exec("UPDATE tblCtcRoles SET Mobile = @p0 WHERE RoleID = @p1", "9" & u.RoleID, u.RoleID)
         Return u
