@@ -280,10 +280,10 @@ Public Module CtcComms
         End If
 
 
-        'Add optional clauses to FROM clause
-        If Len(ProjectID) > 0 Then sqlFrom &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN)
-        If Len(Job) > 0 Then sqlFrom &= " AND tblCtcContact.Job=" & SQLQuotes(Job, DBType.DBStringN)
-        If Len(Misc) > 0 Then sqlFrom &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc, DBType.DBStringN)
+        'Add optional clauses to WHERE clause
+        If Len(ProjectID) > 0 Then sqlWhere &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN)
+        If Len(Job) > 0 Then sqlWhere &= " AND tblCtcContact.Job=" & SQLQuotes(Job, DBType.DBStringN)
+        If Len(Misc) > 0 Then sqlWhere &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc, DBType.DBStringN)
 
         ' Caller-supplied field lists pass through MakeFieldNamesSafe before they go into the SQL
         ' text.
@@ -305,7 +305,7 @@ Public Module CtcComms
     Friend Function CountContactIDParticipants(ByVal ContactID As Integer, ByVal ForRoleID As Integer, Optional OStatus As String = "", Optional ExcludeOStatus As String = "X") As Integer
         If ContactID <= 0 Then Return 0
 
-        Dim sqlcmd As String = "SELECT COUNT(EventPersons.RoleID) AS PersonsCnt FROM tblCtcContactInfo INNER JOIN tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
+        Dim sqlcmd As String = "SELECT COUNT(DISTINCT EventPersons.ContactInfoID) AS PersonsCnt FROM tblCtcContactInfo INNER JOIN tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                     "tblCtcRoles AS AnyRole1 ON tblCtcRoles.PersonID = AnyRole1.PersonID INNER JOIN tblCtcContactInfo AS EventPersons ON tblCtcContactInfo.ContactID = EventPersons.ContactID INNER JOIN tblCtcContact ON tblCtcContactInfo.ContactID = tblCtcContact.ContactID " &
                                     IIf(ForRoleID > 0, "WHERE (AnyRole1.RoleID = " & ForRoleID & ") ", "") & "GROUP BY tblCtcContactInfo.ContactID, tblCtcContact.OStatus HAVING (tblCtcContactInfo.ContactID = " & ContactID & ")"       'Having Clause was introduced on 12 Oct 2016 to fix data crash.
 
@@ -362,6 +362,7 @@ Public Module CtcComms
                     sqlWhere = "AnyRole1.RoleID=" & ForRoleID
                 Else
                     sqlFrom = "tblCtcContact INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
+                    sqlWhere = "SecChk.ContactID IS NOT NULL"
                 End If
 
             Case SecurityModel.ParticipantNTarget
@@ -420,10 +421,10 @@ Public Module CtcComms
             If Len(s2) > 0 Then sqlWhere &= " AND tblCtcContact.OStatus NOT IN (" & Left(s2, Len(s2) - 1) & ") "
         End If
 
-        'Add optional clauses to FROM clause
-        If Len(ProjectID) > 0 Then sqlFrom &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN)
-        If Len(Job) > 0 Then sqlFrom &= " AND tblCtcContact.Job=" & SQLQuotes(Job, DBType.DBStringN)
-        If Len(Misc) > 0 Then sqlFrom &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc, DBType.DBStringN)
+        'Add optional clauses to WHERE clause
+        If Len(ProjectID) > 0 Then sqlWhere &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN)
+        If Len(Job) > 0 Then sqlWhere &= " AND tblCtcContact.Job=" & SQLQuotes(Job, DBType.DBStringN)
+        If Len(Misc) > 0 Then sqlWhere &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc, DBType.DBStringN)
 
         sqlFields = MakeFieldNamesSafe(SelectFields)
         sqlOrderBy = MakeFieldNamesSafe(OrderBy)
@@ -526,10 +527,10 @@ Public Module CtcComms
             If Len(s2) > 0 Then sqlWhere &= " AND tblCtcContact.OStatus NOT IN (" & Left(s2, Len(s2) - 1) & ") "
         End If
 
-        'Add optional clauses to FROM clause
-        If Len(ProjectID) > 0 Then sqlFrom &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN)
-        If Len(Job) > 0 Then sqlFrom &= " AND tblCtcContact.Job=" & SQLQuotes(Job, DBType.DBStringN)
-        If Len(Misc) > 0 Then sqlFrom &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc, DBType.DBStringN)
+        'Add optional clauses to WHERE clause
+        If Len(ProjectID) > 0 Then sqlWhere &= " AND tblCtcContact.ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN)
+        If Len(Job) > 0 Then sqlWhere &= " AND tblCtcContact.Job=" & SQLQuotes(Job, DBType.DBStringN)
+        If Len(Misc) > 0 Then sqlWhere &= " AND tblCtcContact.Misc=" & SQLQuotes(Misc, DBType.DBStringN)
 
         OrderBy = MakeFieldNamesSafe(OrderBy)
 
@@ -546,7 +547,8 @@ Public Module CtcComms
     ''' <summary>
     ''' Combines visible events (ZFlag 1) with masked private ones (ZFlag 2). Each half has its own
     ''' TOP, so up to twice MaxRecordsReturned rows can come back. Both halves are built without
-    ''' ORDER BY, and the final ORDER BY sorts the union.
+    ''' ORDER BY, and the final ORDER BY sorts the union. Where GenCRPrivateListSQL returns no
+    ''' statement, as for the viewer's own role, only the visible half is listed.
     ''' </summary>
     Friend Function GetCompleteEventCRList2(ByVal FromDate As Date, ByVal ToDate As Date, ByVal ForRoleID As Integer, ByVal ProjectID As String, ByVal OStatus As String, ByVal ExcludeOStatus As String, ByVal Category As String, ByRef DT As Data.DataTable, _
                                     Optional ByVal SecModel As SecurityModel = SecurityModel.ParticipantNTarget, Optional ByVal DtFilter As DateFilterType = DateFilterType.TgtNEndDtNULLStart, _
@@ -555,11 +557,10 @@ Public Module CtcComms
         Dim sqlCmd As String = GenCRListSQL3(FromDate, ToDate, Nothing, "Calendar", ForRoleID,
                                                                ProjectID, Nothing, Nothing, OStatus, ExcludeOStatus, Category, SecModel:=SecModel, DtFilter:=DtFilter,
                                                                SelectFields:="tblCtcContact.ContactID, tblCtcContact.TargetDate, tblCtcContact.CreatedDate, tblCtcContact.EndDate, tblCtcContact.Subject, tblCtcContact.OStatus, 1 AS ZFlag",
-                                                               OrderBy:=Nothing, MaxRecordsReturned:=MaxRecordsReturned, ErrMsg:=ErrMsg) &
-                                " UNION ALL " &
-                                  GenCRPrivateListSQL(FromDate, ToDate, "Calendar", ForRoleID, ProjectID, Nothing, Nothing, OStatus, ExcludeOStatus, SecModel:=SecModel, DtFilter:=DtFilter,
-                                                                      OrderBy:=Nothing, MaxRecordsReturned:=MaxRecordsReturned, ErrMsg:=ErrMsg) &
-                                " ORDER BY " & OrderBy
+                                                               OrderBy:=Nothing, MaxRecordsReturned:=MaxRecordsReturned, ErrMsg:=ErrMsg),
+            sqlPrivate As String = GenCRPrivateListSQL(FromDate, ToDate, "Calendar", ForRoleID, ProjectID, Nothing, Nothing, OStatus, ExcludeOStatus, SecModel:=SecModel, DtFilter:=DtFilter,
+                                                                      OrderBy:=Nothing, MaxRecordsReturned:=MaxRecordsReturned, ErrMsg:=ErrMsg)
+        sqlCmd &= IIf(Len(sqlPrivate) > 0, " UNION ALL " & sqlPrivate, "") & " ORDER BY " & OrderBy
 
         Return ExecSQLDR(sqlCmd, DT)
     End Function
@@ -673,7 +674,7 @@ Public Module CtcComms
 
         GetDatesWithEvents(RoleID, StartDate, EndDate, "P", Nothing, dt, ErrMsg:=ErrMsg)
         For i = 0 To dt.Rows.Count - 1
-            d1 = Format(NZDate(dt.Rows(i)("TargetDate"), Date.MinValue), "dd MMM yyyy") : d2 = Format(NZDate(dt.Rows(i)("EndDate"), Date.MinValue), "dd MMM yyyy")
+            d1 = Format(NZDate(dt.Rows(i)("TargetDate"), Date.MinValue), "dd MMM yyyy") : d2 = Format(NZDate(dt.Rows(i)("EndDate"), d1), "dd MMM yyyy")
             For j = 0 To DateDiff(DateInterval.Day, d1, d2)
                 s = Format(DateAdd(DateInterval.Day, j, d1), "dd MMM yyyy")
                 ' Each entry is fixed-width with no pipe and ends with "|", so searching the
@@ -694,7 +695,7 @@ Public Module CtcComms
 
         GetDatesWithEvents(RoleID, StartDate, EndDate, "P", Nothing, dt, ErrMsg:=ErrMsg)
         For i = 0 To dt.Rows.Count - 1
-            d1 = Format(NZDate(dt.Rows(i)("TargetDate"), Date.MinValue), "dd MMM yyyy") : d2 = Format(NZDate(dt.Rows(i)("EndDate"), Date.MinValue), "dd MMM yyyy")
+            d1 = Format(NZDate(dt.Rows(i)("TargetDate"), Date.MinValue), "dd MMM yyyy") : d2 = Format(NZDate(dt.Rows(i)("EndDate"), d1), "dd MMM yyyy")
             For j = 0 To DateDiff(DateInterval.Day, d1, d2)
                 s = Format(DateAdd(DateInterval.Day, j, d1), "dd MMM yyyy")
                 If InStr("|" & sWithEventDates, s) < 1 Then sWithEventDates &= s & "|"
@@ -752,7 +753,7 @@ Public Module CtcComms
 
             Case DateFilterType.TgtNEndDtNULLForever_Smart    'True if target or end date falls between range when end date is defined, and true if the start date falls before range when end date is null
                 sqlWhere = IIf(NoTD, "", "ISNULL(tblCtcContact.ActualStartDate, tblCtcContact.TargetDate)<" & SQLQuotes(ToDate, DBType.DBDateTime)) & s2 &
-                            IIf(NoFD, "", "(ISNULL(tblCtcContact.ActualEndDate, tblCtcContact.EndDate)>=" & SQLQuotes(FromDate, DBType.DBDateTime) & " OR tblCtcContact.EndDate IS NULL)")
+                            IIf(NoFD, "", "(ISNULL(tblCtcContact.ActualEndDate, tblCtcContact.EndDate)>=" & SQLQuotes(FromDate, DBType.DBDateTime) & " OR ISNULL(tblCtcContact.ActualEndDate, tblCtcContact.EndDate) IS NULL)")
 
             Case DateFilterType.TgtNEndDtNULLStart_Smart  'True if target or end date falls between range when end date is defined, and true if the start date falls before range when end date is null
                 sqlWhere = IIf(NoTD, "", "ISNULL(tblCtcContact.ActualStartDate, tblCtcContact.TargetDate)<" & SQLQuotes(ToDate, DBType.DBDateTime)) & s2 &
@@ -1556,7 +1557,7 @@ Public Module CtcComms
     ''' Targets pass through GenCreatorParserSQL, so a c{...} tag becomes the current user's name.
     ''' CloneAll ignores the Permission argument.
     ''' </summary>
-    Friend Function TempCloneSecurity(ByVal FromTempCID As Integer, ByVal ToTempCID As Integer, ByVal Permission As Permission, Optional ByVal CloneAll As Boolean = False, Optional ByVal ErrMsg As String = "") As Boolean
+    Friend Function TempCloneSecurity(ByVal FromTempCID As Integer, ByVal ToTempCID As Integer, ByVal Permission As Permission, Optional ByVal CloneAll As Boolean = False, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlCmd As String
         If CheckTempPermission(FromTempCID, Permission.Security) <> False And CheckTempPermission(ToTempCID, Permission.Security) <> False Then
             sqlCmd = "UPDATE tctcs SET tctcs.Target = " & GenCreatorParserSQL("tctcsF.Target") & " FROM tblCtcTempContactSecurity tctcs " &
@@ -1723,15 +1724,15 @@ Public Module CtcComms
 
     ''' <summary>
     ''' Rows are added as given, without a duplicate check. The same RoleID twice makes two attendee
-    ''' rows and counts twice in RecCount.
+    ''' rows and counts twice in RecCount. Returns the number of rows added.
     ''' </summary>
-    Public Function AddAttendees(ByVal TempCID As Integer, ByVal dt As Data.DataTable, Optional ByVal ErrMsg As String = "") As Integer
+    Public Function AddAttendees(ByVal TempCID As Integer, ByVal dt As Data.DataTable, Optional ByRef ErrMsg As String = "") As Integer
         If dt Is Nothing Then Return 0
 
         Dim i As Integer
 
         For i = 0 To dt.Rows.Count - 1
-            TempAddCtcInfoCR(TempCID, NZInt(dt.Rows(i)("RoleID"), 0), Nothing, Nothing, Nothing, Nothing, ErrMsg)
+            If TempAddCtcInfoCR(TempCID, NZInt(dt.Rows(i)("RoleID"), 0), Nothing, Nothing, Nothing, Nothing, ErrMsg) > 0 Then AddAttendees += 1
         Next
     End Function
 

@@ -118,10 +118,10 @@ Public Class MilestoneQuery
             " AND Category = 'Achievement')y ON x.RoleID = y.RoleID FULL OUTER JOIN " & _
             "(SELECT b.RoleID, a.TargetDate, a.Misc FROM tblCtcContact a INNER JOIN " & _
             "tblCtcContactInfo b ON a.ContactID = b.ContactID WHERE a.Subject = " & SQLQuotes(iddlMs3.SelectedItem.Text, DBType.DBString) & _
-            " AND Category = 'Achievement')z ON x.RoleID = z.RoleID FULL OUTER JOIN " & _
+            " AND Category = 'Achievement')z ON COALESCE(x.RoleID,y.RoleID) = z.RoleID FULL OUTER JOIN " & _
             "(SELECT b.RoleID, a.TargetDate, a.Misc FROM tblCtcContact a INNER JOIN " & _
             "tblCtcContactInfo b ON a.ContactID = b.ContactID WHERE a.Subject = " & SQLQuotes(iddlMs4.SelectedItem.Text, DBType.DBString) & _
-            " AND Category = 'Achievement')w ON x.RoleID = w.RoleID ) " & _
+            " AND Category = 'Achievement')w ON COALESCE(x.RoleID,y.RoleID,z.RoleID) = w.RoleID ) " & _
             "Res INNER JOIN vwCtcPRoles pr ON Res.RoleID = pr.RoleID WHERE LEN(ISNULL(pr.Organisation,''))=0 ORDER BY t1 DESC,t2 DESC,t3 DESC,t4 DESC"
         Return strSQL
     End Function

@@ -72,6 +72,7 @@ L0:
     End Function
 
     Friend Function SimpleDecrypt_URLSafe(ByVal Data As String, ByVal Passphrase As String) As String
+        On Error GoTo L0
         Dim tmpPos As Integer
         Dim DecData As String
         Dim tSalt As String
@@ -103,6 +104,8 @@ L0:
         Else
             Return tData
         End If
+L0:
+        Return ""
     End Function
 
     Private Function MakeURLSafe(Base64 As String) As String

@@ -148,7 +148,7 @@ L1:
         Dim strSQL As String
         strSQL = "SELECT TOP 1 " & Key & " FROM " & Tbl & " " & Cond & " ORDER BY " & Key & " DESC"
         ModuleLog("GetNextNo2: strSQL = " & strSQL, modLogging.SeverityLvl.DebugInfo)
-        GetNextNo2 = 1
+        GetNextNo2 = 0
         GetNextNo2 = NZInt(ExecSQLScalar(strSQL, 240, False, ""), 0) + 1
         ModuleLog("GetNextNo2: " & GetNextNo2, modLogging.SeverityLvl.DebugInfo)
     End Function
@@ -218,6 +218,7 @@ L1:
         Exit Sub
 L0:
         ModuleLog("Error: " & Err.Number & ", Description: " & Err.Description, modLogging.SeverityLvl.ErrorNotify)
+        strError = "<br>Unable to export results into excel file."
     End Sub
 
     ''' <summary>
@@ -257,7 +258,7 @@ L0:
         Dim tmp As String = ""
 
         If Len(FieldNames) > 0 Then
-            tmp = Replace(Replace(Replace(Replace(Replace(FieldNames, ";", ""), "--", ""), "'", ""), "\", ""), "/", "")
+            tmp = Replace(Replace(Replace(Replace(Replace(FieldNames, ";", ""), "'", ""), "\", ""), "/", ""), "--", "")
         End If
 
         Return tmp

@@ -48,6 +48,26 @@ Public Class CtcListTests
         Assert.Equal({"Private "}, Subjects(dt))
         dt = Nothing
         Assert.Equal(0, GetEventPrivateList(fromDate, toDate, viewer.RoleID, "", "", dt))
+        ' Visible and private events together; the viewer's own list has nothing private.
+        dt = Nothing : GetCompleteEventCRList2(fromDate, toDate, other.RoleID, Nothing, "", "", "", dt)
+        Assert.Equal({"A", "Private "}, Subjects(dt))
+        dt = Nothing : GetCompleteEventCRList2(fromDate, toDate, viewer.RoleID, Nothing, "", "", "", dt)
+        Assert.Equal({"C"}, Subjects(dt))
+        ' The month grid marks the start day of C, which has no EndDate.
+        Assert.Equal("14 Jan 2031", GenEventDatesList(#1/14/2031#, viewer.RoleID))
+    End Sub
+
+    <Fact>
+    Public Sub ProjectFilterDropsOtherProjects()
+        Dim medium As String = Unique("Project")
+        ThreeEvents(medium)
+        TestDb.Exec("UPDATE tblCtcContact SET ProjectID = CASE Subject WHEN N'C' THEN N'P1' ELSE N'P2' END WHERE Medium = @p0", medium)
+        Dim dt As DataTable = Nothing
+        GetCRList2(fromDate, toDate, medium, 0, "P1", Nothing, Nothing, "", "", "", dt)
+        Assert.Equal({"C"}, Subjects(dt))
+        dt = Nothing
+        Assert.Equal(0, GetCRPrivateList(fromDate, toDate, medium, other.RoleID, "P1", Nothing, Nothing, "", "", dt))
+        Assert.Equal(1, GetCRPrivateList(fromDate, toDate, medium, other.RoleID, "P2", Nothing, Nothing, "", "", dt))
     End Sub
 
     <Fact>

@@ -121,6 +121,8 @@ Public Class CtcRecordTests
         Assert.Equal(2, TestDb.Exec("SELECT RecCount FROM tblCtcContact WHERE ContactID = @p0", cid))
         dt = Nothing
         Assert.Equal(2, GetCRCtcInfo(cid, dt))
+        Assert.Equal(2, CountContactIDParticipants(cid, 0))
+        Assert.Equal(2, CountContactIDParticipants(cid, bob.RoleID))
         dt = Nothing
         Assert.Equal(1, GetCRsForParentCR(cid, dt))
         Assert.Equal(0, TempCount(tcid) + TempCount(child))

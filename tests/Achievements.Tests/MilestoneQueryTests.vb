@@ -51,6 +51,11 @@ Public Class MilestoneQueryTests
         Assert.Equal("Home No: 555-1<br/>Email1: ann@x.org<br/>", rows(1)(2))
         Assert.Equal(d.bob.ToString, rows(2)(0))
         Assert.Equal({"&nbsp;", "&nbsp;", "02 Feb 2024", "Pass"}, rows(2).Skip(3).Take(4))
+        ' Milestones chosen in the second and third lists only: Ann still has one row.
+        web.Post("MilestoneQuery.aspx", "iddlMs1", "", "iddlMs2", d.k1, "iddlMs3", d.k2, "iddlMs4", "", "btnGenerate", "Generate")
+        rows = web.Table("dgResults")
+        Assert.Equal(3, rows.Count)
+        Assert.Equal({"01 Mar 2025", "Gold", "05 May 2025", "Merit"}, rows.Single(Function(r) r(0) = d.ann.ToString).Skip(5).Take(4))
     End Sub
 
     <Fact>

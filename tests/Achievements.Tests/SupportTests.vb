@@ -21,6 +21,7 @@ Public Class SupportTests
         Assert.DoesNotMatch("[+/=]", enc)
         Assert.Equal("id=42&x=a/b+c", SimpleDecrypt_URLSafe(enc, "pass"))
         Assert.Equal("", SimpleDecrypt_URLSafe(SimpleEncrypt_URLSafe("id=42", "pass", Now.AddMinutes(-1)), "pass"))
+        Assert.Equal("", SimpleDecrypt_URLSafe("no separator", "pass"))
     End Sub
 
     <Fact>
@@ -32,5 +33,11 @@ Public Class SupportTests
         Assert.Equal("42", SQLQuotes(42, DBType.DBNumeric))
         Assert.Equal("NULL", SQLQuotes("4 2", DBType.DBNumeric))
         Assert.Equal("NULL", SQLQuotes("no date", DBType.DBDateTime))
+    End Sub
+
+    <Fact>
+    Public Sub FieldNamesLoseQuotesAndCommentMarkers()
+        Assert.Equal("Subject, TargetDate DESC", MakeFieldNamesSafe("Subject;, TargetDate' DESC"))
+        Assert.Equal("Subject  x", MakeFieldNamesSafe("Subject -'- x"))
     End Sub
 End Class
