@@ -209,10 +209,10 @@ Public Module CtcComms
                     sqlFrom = "FROM tblCtcContactInfo INNER JOIN tblCtcContact ON tblCtcContactInfo.ContactID = tblCtcContact.ContactID INNER JOIN " &
                                 "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                 "tblCtcRoles AnyRole1 ON tblCtcRoles.PersonID = AnyRole1.PersonID" &
-                                " INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
+                                " INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
                     sqlWhere &= " AND AnyRole1.RoleID=" & ForRoleID
                 Else
-                    sqlFrom = "FROM tblCtcContact INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
+                    sqlFrom = "FROM tblCtcContact INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
                 End If
 
             Case SecurityModel.ParticipantNTarget
@@ -229,7 +229,7 @@ Public Module CtcComms
                         sqlFrom = "FROM tblCtcContactInfo INNER JOIN tblCtcContact ON tblCtcContactInfo.ContactID = tblCtcContact.ContactID INNER JOIN " &
                                     "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                     "tblCtcRoles AnyRole1 ON tblCtcRoles.PersonID = AnyRole1.PersonID LEFT OUTER JOIN " &
-                                    "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
+                                    "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
                                     "LEFT OUTER JOIN (SELECT tblCtcContactInfo.ContactID FROM tblCtcContactInfo INNER JOIN " &
                                     "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                     "tblCtcRoles AnyRole ON tblCtcRoles.PersonID = AnyRole.PersonID WHERE AnyRole.RoleID=" & curRoleID & ") RoleChk " &
@@ -241,7 +241,7 @@ Public Module CtcComms
                     End If
                 Else
                     sqlFrom = "FROM tblCtcContact LEFT OUTER JOIN " &
-                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
+                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
                                 "LEFT OUTER JOIN (SELECT tblCtcContactInfo.ContactID FROM tblCtcContactInfo INNER JOIN " &
                                 "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                 "tblCtcRoles AnyRole ON tblCtcRoles.PersonID = AnyRole.PersonID " &
@@ -358,10 +358,10 @@ Public Module CtcComms
                     sqlFrom = "tblCtcContactInfo INNER JOIN tblCtcContact ON tblCtcContactInfo.ContactID = tblCtcContact.ContactID INNER JOIN " &
                                 "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                 "tblCtcRoles AnyRole1 ON tblCtcRoles.PersonID = AnyRole1.PersonID" &
-                                " INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
+                                " INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
                     sqlWhere = "AnyRole1.RoleID=" & ForRoleID
                 Else
-                    sqlFrom = "tblCtcContact INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
+                    sqlFrom = "tblCtcContact INNER JOIN (SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
                     sqlWhere = "SecChk.ContactID IS NOT NULL"
                 End If
 
@@ -377,7 +377,7 @@ Public Module CtcComms
                         sqlFrom = "tblCtcContactInfo INNER JOIN tblCtcContact ON tblCtcContactInfo.ContactID = tblCtcContact.ContactID INNER JOIN " &
                                     "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                     "tblCtcRoles AnyRole1 ON tblCtcRoles.PersonID = AnyRole1.PersonID LEFT OUTER JOIN " &
-                                    "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
+                                    "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
                                     "LEFT OUTER JOIN (SELECT tblCtcContactInfo.ContactID FROM tblCtcContactInfo INNER JOIN " &
                                     "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                     "tblCtcRoles AnyRole ON tblCtcRoles.PersonID = AnyRole.PersonID WHERE AnyRole.RoleID=" & curRoleID & ") RoleChk " &
@@ -386,7 +386,7 @@ Public Module CtcComms
                     End If
                 Else
                     sqlFrom = "tblCtcContact LEFT OUTER JOIN " &
-                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
+                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
                                 "LEFT OUTER JOIN (SELECT tblCtcContactInfo.ContactID FROM tblCtcContactInfo INNER JOIN " &
                                 "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                 "tblCtcRoles AnyRole ON tblCtcRoles.PersonID = AnyRole.PersonID " &
@@ -465,11 +465,11 @@ Public Module CtcComms
                     sqlFrom = "FROM tblCtcContactInfo INNER JOIN tblCtcContact ON tblCtcContactInfo.ContactID = tblCtcContact.ContactID INNER JOIN " &
                                 "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                 "tblCtcRoles AnyRole1 ON tblCtcRoles.PersonID = AnyRole1.PersonID LEFT OUTER JOIN " &
-                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
+                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
                     sqlWhere = "SecChk.ContactID IS NULL AND AnyRole1.RoleID=" & ForRoleID
                 Else
                     sqlFrom = "FROM tblCtcContact LEFT OUTER JOIN " &
-                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
+                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID"
                     sqlWhere = "SecChk.ContactID IS NULL"
                 End If
 
@@ -485,7 +485,7 @@ Public Module CtcComms
                         sqlFrom = "FROM tblCtcContactInfo INNER JOIN tblCtcContact ON tblCtcContactInfo.ContactID = tblCtcContact.ContactID INNER JOIN " &
                                     "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                     "tblCtcRoles AnyRole1 ON tblCtcRoles.PersonID = AnyRole1.PersonID LEFT OUTER JOIN " &
-                                    "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
+                                    "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
                                     "LEFT OUTER JOIN (SELECT tblCtcContactInfo.ContactID FROM tblCtcContactInfo INNER JOIN " &
                                     "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                     "tblCtcRoles AnyRole ON tblCtcRoles.PersonID = AnyRole.PersonID WHERE AnyRole.RoleID=" & curRoleID & ") RoleChk " &
@@ -494,7 +494,7 @@ Public Module CtcComms
                     End If
                 Else
                     sqlFrom = "FROM tblCtcContact LEFT OUTER JOIN " &
-                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & 4 & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
+                                "(SELECT ContactID FROM tblCtcContactSecurity WHERE Permission=" & Permission.View & " AND " & HttpContext.Current.Session("RecipientString") & ") SecChk ON tblCtcContact.ContactID = SecChk.ContactID " &
                                 "LEFT OUTER JOIN (SELECT tblCtcContactInfo.ContactID FROM tblCtcContactInfo INNER JOIN " &
                                 "tblCtcRoles ON tblCtcContactInfo.RoleID = tblCtcRoles.RoleID INNER JOIN " &
                                 "tblCtcRoles AnyRole ON tblCtcRoles.PersonID = AnyRole.PersonID " &
@@ -789,7 +789,7 @@ Public Module CtcComms
 #Region "Permission Checks"
     ''' <summary>
     ''' True when HaveContactPermission allows HasPerm, or when the current role's person attends
-    ''' the record. Attending passes every permission, EditRecord included.
+    ''' the record. Attending passes every permission, Edit included.
     ''' </summary>
     Public Function CheckPermission(ByVal ContactID As Integer, ByVal HasPerm As Permission) As Boolean
         Dim ForRoleID As Integer = GetCurrentRoleID()           'Get Current RoleID - always target = @current roleID
@@ -941,7 +941,7 @@ Public Module CtcComms
                     'Lock has expired so clear lock and recheckout record to you
                     TempDelCR(TempCID)
                     ' When the cache lock has lapsed, another login's temp copy and its unsaved
-                    ' edits are deleted before a fresh copy is made. TempDelCR needs EditRecord
+                    ' edits are deleted before a fresh copy is made. TempDelCR needs Edit
                     ' rights on that copy, checked against the current session.
                     _CheckoutCR = CopyCRToTempTable(ContactID, OTempCID, MakeACopy, MaxDepth, ErrMsg)
                 ElseIf OTempCID <= 0 Then    'Locked by other user and the lock is current
@@ -1444,7 +1444,7 @@ Public Module CtcComms
 #Region "Temp ctcInfo (Participation list) table maintenance functions"
     ''' <summary>
     ''' Returns the new TempContactInfoID, or 0 when TempCID is missing or the caller lacks
-    ''' EditRecord on it.
+    ''' Edit on it.
     ''' </summary>
     Public Function TempAddCtcInfoCR(ByVal TempCID As Integer, ByVal RoleID As Integer, ByVal ContactDate As Date, ByVal ContactedVia As String, ByVal Remarks As String, ByVal Status As String, Optional ByRef ErrMsg As String = "") As Integer
         Dim Fld As String, Values As String, sqlCmd As String
@@ -1525,7 +1525,7 @@ Public Module CtcComms
     End Function
 
     ''' <summary>
-    ''' Updates the target for one permission and inserts a row when none was updated. The Change
+    ''' Updates the target for one permission and inserts a row when none was updated. The Security
     ''' right on TempCID is required.
     ''' </summary>
     Public Function TempSecurityUpdate(ByVal TempCID As Integer, ByVal Permission As Permission, ByVal Target As String, Optional ByRef ErrMsg As String = "") As Boolean
