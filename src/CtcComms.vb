@@ -105,7 +105,7 @@ Public Module CtcComms
                                   Optional ByVal SelectFields As String = "tblCtcContact.ContactID, tblCtcContact.TargetDate, tblCtcContact.EndDate, tblCtcContact.Subject, tblCtcContact.OStatus", _
                                   Optional ByVal OrderBy As String = "ISNULL(tblCtcContact.TargetDate, tblCtcContact.CreatedDate)", Optional ByVal MaxRecordsReturned As Integer = 500, _
                                   Optional ByRef ErrMsg As String = "") As Boolean
-        Return CtcComms.GenSQLPartsForCRList(sqlFields, sqlFrom, sqlWhere, sqlOrderBy, FromDate, ToDate, "Calendar", ForRoleID, Nothing, Nothing, Nothing, OStatus, ExcludeOStatus, SecModel:=SecurityModel.ParticipantNTarget, DtFilter:=DateFilter, _
+        Return GenSQLPartsForCRList(sqlFields, sqlFrom, sqlWhere, sqlOrderBy, FromDate, ToDate, "Calendar", ForRoleID, Nothing, Nothing, Nothing, OStatus, ExcludeOStatus, SecModel:=SecurityModel.ParticipantNTarget, DtFilter:=DateFilter, _
                                                SelectFields:=SelectFields, OrderBy:=OrderBy, MaxRecordsReturned:=MaxRecordsReturned, ErrMsg:=ErrMsg)
     End Function
 #End Region
@@ -668,7 +668,7 @@ Public Module CtcComms
     ''' the time, so an event from 23:00 to 01:00 marks both days.
     ''' </summary>
     Friend Function GenEventDatesList(ByVal RefDate As Date, ByVal RoleID As Integer, Optional ByRef ErrMsg As String = "") As String
-        Dim StartDate As Date, EndDate As Date, evs As String = "", dt As New Datatable, sWithEventDates As String = "", i As Short, j As Short, d1 As Date, d2 As Date, s As String
+        Dim StartDate As Date, EndDate As Date, evs As String = "", dt As New DataTable, sWithEventDates As String = "", i As Short, j As Short, d1 As Date, d2 As Date, s As String
 
         GetVisibleCalRange(RefDate, StartDate, EndDate)
 
@@ -688,7 +688,7 @@ Public Module CtcComms
     End Function
 
     Friend Function GenEventDatesList(ByVal RoleID As Integer, Optional ByRef ErrMsg As String = "") As String
-        Dim StartDate As Date, EndDate As Date, evs As String = "", dt As New Datatable, sWithEventDates As String = "", i As Integer, j As Integer, d1 As Date, d2 As Date, s As String
+        Dim StartDate As Date, EndDate As Date, evs As String = "", dt As New DataTable, sWithEventDates As String = "", i As Integer, j As Integer, d1 As Date, d2 As Date, s As String
 
         ' The range here is fixed rather than tied to a month grid or to today.
         StartDate = #1/1/2000# : EndDate = #12/31/2010#
@@ -774,7 +774,7 @@ Public Module CtcComms
                                 " AND tblCtcContact.EndDate<" & SQLQuotes(ToDate, DBType.DBDateTime) & " AND (tblCtcContact.EndDate IS NOT NULL)" & s2 &
                                 IIf(NoFD, "", " (tblCtcContact.ActualEndDate>=" & SQLQuotes(FromDate, DBType.DBDateTime) & " OR tblCtcContact.ActualEndDate IS NULL)")
                 Else
-                    Err.Raise("1234", , "DateFilterType.CustomTaskOverdue requires ToDate to be specified")
+                    Err.Raise(1234, , "DateFilterType.CustomTaskOverdue requires ToDate to be specified")
                 End If
 
             ' Builds no clause, so the result is an empty string.
@@ -901,10 +901,9 @@ Public Module CtcComms
     ''' unlocked.
     ''' </summary>
     Public Function CheckLock(ByVal ContactID As Integer, ByRef OwnerID As Integer, ByRef ErrMsg As String) As Integer
-        Dim dt As New Data.DataTable, sqlCmd As String, LoginID As Integer
+        Dim dt As New Data.DataTable, sqlCmd As String
 
         sqlCmd = "SELECT TempCID, CheckoutID FROM tblCtcTempContact WHERE ContactID=" & ContactID
-        LoginID = GetCurrentLoginID()
         If ExecSQLDR(sqlCmd, dt) = 1 Then
             OwnerID = NZInt(dt.Rows(0)("CheckoutID"), 0)
             ErrMsg &= "The requested record has been locked by " & GetDisplayName(OwnerID)
@@ -1530,7 +1529,7 @@ Public Module CtcComms
     ''' </summary>
     Public Function TempSecurityUpdate(ByVal TempCID As Integer, ByVal Permission As Permission, ByVal Target As String, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlCmd As String
-        If CheckTempPermission(TempCID, Permission.Security) <> False Then
+        If CheckTempPermission(TempCID, Permission.Security) Then
             sqlCmd = "UPDATE tblCtcTempContactSecurity SET Target=" & SQLQuotes(Target, DBType.DBStringN) & " WHERE TempCID=" & TempCID & " AND Permission=" & Permission
             If ExecSQLNonQuery(sqlCmd) > 0 Then
                 TempSecurityUpdate = True
@@ -1544,7 +1543,7 @@ Public Module CtcComms
 
     Friend Function TempSecurityInsert(ByVal TempCID As Integer, ByVal Permission As Permission, ByVal Target As String, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlCmd As String
-        If CheckTempPermission(TempCID, Permission.Security) <> False Then
+        If CheckTempPermission(TempCID, Permission.Security) Then
             sqlCmd = "INSERT INTO tblCtcTempContactSecurity (TempCID, Permission, Target) VALUES (" & TempCID & ", " & Permission & ", " & SQLQuotes(Target, DBType.DBStringN) & ")"
             If ExecSQLNonQuery(sqlCmd) > 0 Then TempSecurityInsert = True
         Else
@@ -1559,7 +1558,7 @@ Public Module CtcComms
     ''' </summary>
     Friend Function TempCloneSecurity(ByVal FromTempCID As Integer, ByVal ToTempCID As Integer, ByVal Permission As Permission, Optional ByVal CloneAll As Boolean = False, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sqlCmd As String
-        If CheckTempPermission(FromTempCID, Permission.Security) <> False And CheckTempPermission(ToTempCID, Permission.Security) <> False Then
+        If CheckTempPermission(FromTempCID, Permission.Security) And CheckTempPermission(ToTempCID, Permission.Security) Then
             sqlCmd = "UPDATE tctcs SET tctcs.Target = " & GenCreatorParserSQL("tctcsF.Target") & " FROM tblCtcTempContactSecurity tctcs " &
                 "INNER JOIN tblCtcTempContactSecurity tctcsF ON tctcs.Permission = tctcsF.Permission " &
                 "WHERE tctcsF.TempCID = " & FromTempCID & " AND tctcs.TempCID = " & ToTempCID &
@@ -1796,7 +1795,6 @@ Public Module CtcComms
     ''' returns the Date default. Its time part is midnight, which matches the inserted value.
     ''' </summary>
     Public Function GetFullDayStartTime() As Date
-        Const Desc As String = "FullDayStartTime"
         Dim sqlCmd As String = "SELECT TOP 1 Description FROM tblCtcLookup WHERE LookupCat=N'CalendarConfig' AND LookupKey=N'FullDayStartTime'"
         Dim s As String = NZStr(ExecSQLScalar(sqlCmd), "")
         If Len(s) > 0 And IsDate(s) Then Return CDate(s)
@@ -1809,7 +1807,6 @@ Public Module CtcComms
     ''' Same rule as the start time, returning 23:59 alongside the inserted row.
     ''' </summary>
     Public Function GetFullDayEndTime() As Date
-        Const Desc As String = "FullDayEndTime"
         Dim sqlCmd As String = "SELECT TOP 1 Description FROM tblCtcLookup WHERE LookupCat=N'CalendarConfig' AND LookupKey=N'FullDayEndTime'"
         Dim s As String = NZStr(ExecSQLScalar(sqlCmd), "")
         If Len(s) > 0 And IsDate(s) Then Return CDate(s)
