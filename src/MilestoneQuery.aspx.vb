@@ -81,10 +81,10 @@ Public Class MilestoneQuery
         Dim strSQL As String = "SELECT Tel1,Tel2,Mobile,Email1,Email2, Address + '<br/>' + SPACE(LEN('Address: ')) + " & _
             "ISNULL(Country,'Singapore') + ' ' + PostalCode gAddress, Address, " & _
             "ISNULL(Country,'Singapore') + ' ' + PostalCode gPostal " & _
-            "FROM vwCtcPRoles WHERE RoleID = " & NZInt(roleId, 0) & " AND LEN(ISNULL(Organisation,''))=0"
+            "FROM vwCtcPRoles WHERE RoleID = " & roleId & " AND LEN(ISNULL(Organisation,''))=0"
         Dim strDetails As String = String.Empty
         ' Only the first returned row is used.
-        If NZInt(ExecSQLDR(strSQL, dt, 240, False, ""), 0) > 0 Then
+        If ExecSQLDR(strSQL, dt, 240, False, "") > 0 Then
             strDetails &= IIf(Len(NZStr(dt.Rows(0)("Tel1"), "")) > 0, "Home No: " & Server.HtmlEncode(NZStr(dt.Rows(0)("Tel1"), "")) & "<br/>", "")
             strDetails &= IIf(Len(NZStr(dt.Rows(0)("Tel2"), "")) > 0, "Office No: " & Server.HtmlEncode(NZStr(dt.Rows(0)("Tel2"), "")) & "<br/>", "")
             strDetails &= IIf(Len(NZStr(dt.Rows(0)("Mobile"), "")) > 0, "Mobile No: " & Server.HtmlEncode(NZStr(dt.Rows(0)("Mobile"), "")) & "<br/>", "")
@@ -154,7 +154,7 @@ Public Class MilestoneQuery
             dgResults.Columns(9).HeaderText = iddlMs4.SelectedItem.Text
         End If
 
-        If NZInt(ExecSQLDR(strSQL, dt, 240, False, ""), 0) > 0 Then
+        If ExecSQLDR(strSQL, dt, 240, False, "") > 0 Then
             lblInfo.Text = ""
             dgResults.Visible = True
             dgResults.DataSource = dt
@@ -177,50 +177,50 @@ Public Class MilestoneQuery
             Case ListItemType.Item, ListItemType.AlternatingItem
                 ' This runs one more query for each data row. Cells(2) is overwritten with HTML
                 ' from GetGuestContactDetails.
-                e.Item.Cells(2).Text = GetGuestContactDetails(roleId).ToString
+                e.Item.Cells(2).Text = GetGuestContactDetails(roleId)
         End Select
     End Sub
     Private Function GetMilestone1(roleId As Integer) As String
         Dim strSQL As String = "SELECT b.TargetDate FROM tblCtcContactInfo a INNER JOIN tblCtcContact b ON a.ContactID = b.ContactID " & _
-            "WHERE a.RoleID = " & NZInt(roleId, 0) & " AND b.Subject = " & SQLQuotes(iddlMs1.SelectedItem.Text, DBType.DBStringN) & " Order by b.TargetDate DESC"
+            "WHERE a.RoleID = " & roleId & " AND b.Subject = " & SQLQuotes(iddlMs1.SelectedItem.Text, DBType.DBStringN) & " Order by b.TargetDate DESC"
         Return Format(ExecSQLScalar(strSQL, 240, False, ""), "dd MMM yyyy")
     End Function
     Private Function GetMs1Status(roleId As Integer) As String
         Dim strSQL As String = "SELECT b.Misc FROM tblCtcContactInfo a INNER JOIN tblCtcContact b ON " & _
-            "a.ContactID = b.ContactID WHERE a.RoleID = " & NZInt(roleId, 0) & " AND b.Subject = " & _
+            "a.ContactID = b.ContactID WHERE a.RoleID = " & roleId & " AND b.Subject = " & _
             SQLQuotes(iddlMs1.SelectedItem.Text, DBType.DBStringN)
         Return NZStr(ExecSQLScalar(strSQL, 240, False, ""), "")
     End Function
     Private Function GetMilestone2(roleId As Integer) As String
         Dim strSQL As String = "SELECT b.TargetDate FROM tblCtcContactInfo a INNER JOIN tblCtcContact b ON a.ContactID = b.ContactID " & _
-            "WHERE a.RoleID = " & NZInt(roleId, 0) & " AND b.Subject = " & SQLQuotes(iddlMs2.SelectedItem.Text, DBType.DBStringN) & " Order by b.TargetDate DESC"
+            "WHERE a.RoleID = " & roleId & " AND b.Subject = " & SQLQuotes(iddlMs2.SelectedItem.Text, DBType.DBStringN) & " Order by b.TargetDate DESC"
         Return Format(ExecSQLScalar(strSQL, 240, False, ""), "dd MMM yyyy")
     End Function
     Private Function GetMs2Status(roleId As Integer) As String
         Dim strSQL As String = "SELECT b.Misc FROM tblCtcContactInfo a INNER JOIN tblCtcContact b ON " & _
-            "a.ContactID = b.ContactID WHERE a.RoleID = " & NZInt(roleId, 0) & " AND b.Subject = " & _
+            "a.ContactID = b.ContactID WHERE a.RoleID = " & roleId & " AND b.Subject = " & _
             SQLQuotes(iddlMs2.SelectedItem.Text, DBType.DBStringN)
         Return NZStr(ExecSQLScalar(strSQL, 240, False, ""), "")
     End Function
     Private Function GetMilestone3(roleId As Integer) As String
         Dim strSQL As String = "SELECT b.TargetDate FROM tblCtcContactInfo a INNER JOIN tblCtcContact b ON a.ContactID = b.ContactID " & _
-            "WHERE a.RoleID = " & NZInt(roleId, 0) & " AND b.Subject = " & SQLQuotes(iddlMs3.SelectedItem.Text, DBType.DBStringN) & " Order by b.TargetDate DESC"
+            "WHERE a.RoleID = " & roleId & " AND b.Subject = " & SQLQuotes(iddlMs3.SelectedItem.Text, DBType.DBStringN) & " Order by b.TargetDate DESC"
         Return Format(ExecSQLScalar(strSQL, 240, False, ""), "dd MMM yyyy")
     End Function
     Private Function GetMs3Status(roleId As Integer) As String
         Dim strSQL As String = "SELECT b.Misc FROM tblCtcContactInfo a INNER JOIN tblCtcContact b ON " & _
-            "a.ContactID = b.ContactID WHERE a.RoleID = " & NZInt(roleId, 0) & " AND b.Subject = " & _
+            "a.ContactID = b.ContactID WHERE a.RoleID = " & roleId & " AND b.Subject = " & _
             SQLQuotes(iddlMs3.SelectedItem.Text, DBType.DBStringN)
         Return NZStr(ExecSQLScalar(strSQL, 240, False, ""), "")
     End Function
     Private Function GetMilestone4(roleId As Integer) As String
         Dim strSQL As String = "SELECT b.TargetDate FROM tblCtcContactInfo a INNER JOIN tblCtcContact b ON a.ContactID = b.ContactID " & _
-            "WHERE a.RoleID = " & NZInt(roleId, 0) & " AND b.Subject = " & SQLQuotes(iddlMs4.SelectedItem.Text, DBType.DBStringN) & " Order by b.TargetDate DESC"
+            "WHERE a.RoleID = " & roleId & " AND b.Subject = " & SQLQuotes(iddlMs4.SelectedItem.Text, DBType.DBStringN) & " Order by b.TargetDate DESC"
         Return Format(ExecSQLScalar(strSQL, 240, False, ""), "dd MMM yyyy")
     End Function
     Private Function GetMs4Status(roleId As Integer) As String
         Dim strSQL As String = "SELECT b.Misc FROM tblCtcContactInfo a INNER JOIN tblCtcContact b ON " & _
-            "a.ContactID = b.ContactID WHERE a.RoleID = " & NZInt(roleId, 0) & " AND b.Subject = " & _
+            "a.ContactID = b.ContactID WHERE a.RoleID = " & roleId & " AND b.Subject = " & _
             SQLQuotes(iddlMs4.SelectedItem.Text, DBType.DBStringN)
         Return NZStr(ExecSQLScalar(strSQL, 240, False, ""), "")
     End Function

@@ -209,7 +209,7 @@ L1:
         On Error GoTo L0
         Dim dt As New DataTable
         Dim strSQL As String = Replace(Replace(sql, "<BR>", vbCrLf), "<br>", vbCrLf)
-        If NZInt(ExecSQLDR(strSQL, dt), 0) > 0 Then
+        If ExecSQLDR(strSQL, dt) > 0 Then
             SendHTML(dt, IIf(Len(filename) > 0, filename, "Exported.xls"))
         Else
             strError = "<br>Unable to export results into excel file."
