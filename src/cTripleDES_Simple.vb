@@ -84,8 +84,8 @@ L0:
         tSalt = Left(Data, tmpPos - 1)
         Data = Mid(Data, tmpPos + 1)
 
-        Dim T3b As New cTripleDES(tSalt & Passphrase)
-        DecData = T3b.DecryptFrB64(ReverseURLSafe(Data))
+        Dim T3 As New cTripleDES(tSalt & Passphrase)
+        DecData = T3.DecryptFrB64(ReverseURLSafe(Data))
 
         tEnd = InStr(DecData, "|")
         tExpiresOn = Left(DecData, tEnd - 1)
