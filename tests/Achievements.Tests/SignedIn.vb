@@ -20,7 +20,6 @@ Public Module SignedIn
         Return u
     End Function
 
-    ''' <summary>A new request whose session is signed in as the user.</summary>
     ''' <summary>
     ''' Mono's Cache reads the web application's configuration, found through the app path. Once a
     ''' request context exists, other configuration reads see only the machine's, so the services
@@ -39,6 +38,7 @@ Public Module SignedIn
         Return True
     End Function
 
+    ''' <summary>A new request whose session is signed in as the user.</summary>
     Public Sub SignInAs(u As User)
         If Not Prepared Then Return
         Dim ctx As New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New IO.StringWriter))
